@@ -20,7 +20,7 @@ Partial Class IP_PrintDisbill
         Try
             ' A document request takes precedence, so sType is ignored here.
             If Request("DocDownload") = "Y" Then
-                Dim objPDFGenerator As New Datamate.Mediware.PdfGenerator.PDFGenerator
+                Dim objPDFGenerator As New Cylaza.Mediware.PdfGenerator.PDFGenerator
                 Dim strDocFilePath As String
                 objPDFGenerator.SourceHtmlString = PrintAreaDiv.InnerHtml
                 ' For example, Pt_No 123 gives "DischargeSummary_123.doc".

@@ -1,5 +1,5 @@
 Imports System.Text
-Imports Datamate.Mediware.CAS.Domain
+Imports Cylaza.Mediware.CAS.Core
 
 Partial Class IP_PrintDisbill
     Inherits System.Web.UI.Page

@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" EnableSessionState="true" CodeFile="PrintDisbill.aspx.vb"
+<%@ Page Language="VB" AutoEventWireup="false" EnableSessionState="true" CodeBehind="PrintDisbill.aspx.vb"
     Inherits="IP_PrintDisbill" %>
 <%@ Import Namespace="System.Web" %>
 
