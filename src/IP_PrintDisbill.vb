@@ -42,6 +42,10 @@ Partial Class IP_PrintDisbill
                 Response.ContentType = "application/excel"
                 PrintAreaDiv.RenderControl(htmlWriter)
                 Response.Write(stringWriter.ToString())
+                ' Under Mono the abort of Response.End is swallowed by the Catch below and the page's
+                ' markup would follow the file, so the rest of the response is suppressed first.
+                Response.Flush()
+                Response.SuppressContent = True
                 Response.End()
             End If
 
