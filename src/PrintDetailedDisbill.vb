@@ -59,7 +59,7 @@ Partial Public Class IP_PrintDisbill
             ' A head row opens each run of lines of one charge head.
             Dim prevHead As String = Nothing
             For Each rows As DataRow In IpDischargeBillBLLObj.DischargeBillForDetailPrint(slno, ipno, "", "", False, False, False, "", "N", Topup, "", False, False).Rows
-                If prevHead <> rows("hd_code").ToString() OrElse prevHead Is Nothing Then
+                If prevHead Is Nothing OrElse prevHead <> rows("hd_code").ToString() Then
                     stritemlist.AppendLine("<tr style='" & rw.ItemRowStyle & "'><td colspan='" & lstFields.Count & "' style='" & rw.ItemDefaultCellStyle & "'><b>" & Server.HtmlEncode(rows("hd_name").ToString()) & "</b></td></tr>")
                     prevHead = rows("hd_code").ToString()
                 End If
