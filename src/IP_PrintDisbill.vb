@@ -42,8 +42,8 @@ Partial Class IP_PrintDisbill
                 Response.ContentType = "application/excel"
                 PrintAreaDiv.RenderControl(htmlWriter)
                 Response.Write(stringWriter.ToString())
-                ' Under Mono the abort of Response.End is swallowed by the Catch below and the page's
-                ' markup would follow the file, so the rest of the response is suppressed first.
+                ' Under Mono the abort of Response.End does not always stop the page, whose markup
+                ' would then follow the file, so the rest of the response is suppressed first.
                 Response.Flush()
                 Response.SuppressContent = True
                 Response.End()
