@@ -37,12 +37,10 @@ Public Module Site
             Exec("INSERT INTO hospital VALUES ('H1','City Hospital','1 Main Road, Town','0123-456',2,'Y') ON CONFLICT DO NOTHING")
             Exec("INSERT INTO currency SELECT 'Rupees','Paise' WHERE NOT EXISTS (SELECT 1 FROM currency)")
             Exec("INSERT INTO tax VALUES ('T5',5),('T12',12) ON CONFLICT DO NOTHING")
-            Exec("INSERT INTO users VALUES ('U1','Anna Clerk'),('PU','Portal User'),('U2','Olga Senior') ON CONFLICT DO NOTHING")
+            Exec("INSERT INTO users VALUES ('U1','Anna Clerk'),('PU','Portal User') ON CONFLICT DO NOTHING")
             Exec("INSERT INTO portal_settings VALUES ('H1','PU') ON CONFLICT DO NOTHING")
             Exec("INSERT INTO ip_param VALUES ('H1','PH',2,2) ON CONFLICT DO NOTHING")
             Exec("INSERT INTO charge_head VALUES ('RR','Room Rent'),('LAB','Laboratory'),('PHH','Pharmacy') ON CONFLICT DO NOTHING")
-            Exec("DELETE FROM user_menu WHERE um_uscode = 'U2'")
-            Exec("INSERT INTO user_menu VALUES ('H1','U2','IP','ALLOW_ORIGINAL_DISCHARGE_PRINT')")
             blnShared = True
         End If
         Dim strNo As String = "T" & Guid.NewGuid().ToString("N").Substring(0, 12)
