@@ -63,9 +63,10 @@ Partial Public Class IP_PrintDisbill
                     stritemlist.AppendLine("<tr style='" & rw.ItemRowStyle & "'><td colspan='" & lstFields.Count & "' style='" & rw.ItemDefaultCellStyle & "'><b>" & Server.HtmlEncode(rows("hd_name").ToString()) & "</b></td></tr>")
                     prevHead = rows("hd_code").ToString()
                 End If
+                Dim dblRowGross As Double = Val(rows("GROSS") & ""), dblRowDiscount As Double = Val(rows("DSN_DISCOUNT") & "")
                 Dim dblRowNet As Double = Val(rows("NET") & ""), dblRowTax As Double = Val(rows("Tottax") & "")
-                dblGross += Val(rows("GROSS") & "")
-                dblDiscount += Val(rows("DSN_DISCOUNT") & "")
+                dblGross += dblRowGross
+                dblDiscount += dblRowDiscount
                 dblNet += dblRowNet
                 dblTax += dblRowTax
                 stritemlist.AppendLine("<tr style='" & rw.ItemRowStyle & "'>")
@@ -81,9 +82,9 @@ Partial Public Class IP_PrintDisbill
                         Case "Rate"
                             strCell = FormatNumber(Val(rows("DSN_RATE") & ""), decimalcount)
                         Case "Gross Amount"
-                            strCell = FormatNumber(Val(rows("GROSS") & ""), decimalcount)
+                            strCell = FormatNumber(dblRowGross, decimalcount)
                         Case "Discount"
-                            strCell = FormatNumber(Val(rows("DSN_DISCOUNT") & ""), decimalcount)
+                            strCell = FormatNumber(dblRowDiscount, decimalcount)
                         Case "Net Amount"
                             strCell = FormatNumber(dblRowNet, decimalcount)
                         Case "Tax Amount"

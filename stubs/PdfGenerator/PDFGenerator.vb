@@ -43,7 +43,6 @@ Namespace Cylaza.Mediware.PdfGenerator
                 Exit Sub
             End If
             Dim objResponse As HttpResponse = HttpContext.Current.Response
-            objResponse.Clear()
             objResponse.ContentType = strType
             objResponse.AddHeader("content-disposition", If(blnInline, "inline", "attachment") & ";filename=" & strFileName)
             SendBody(bytBody)
