@@ -29,7 +29,8 @@ Partial Class IP_PrintDisbill
             decimalcount = Convert.ToDecimal(Hospital.HospitalDecimal)
             If Not IsPostBack Then
                 If Request("API") = "Y" Then
-                    If _genFun.GetHMACSHA256(Request("slno").ToString() & Request("IpNo").ToString(), "YOUR_HMAC_KEY", True) = Request("Session").ToString() Then
+                    ' The portal signs the bill, the hospital and the Unix time (UTC) the link expires at, joined by "|".
+                    If _genFun.GetHMACSHA256(Request("slno").ToString() & "|" & Request("IpNo").ToString() & "|" & Request("HoCode") & "|" & Request("Expiry"), "YOUR_HMAC_KEY", True) = Request("Session").ToString() AndAlso Val(Request("Expiry")) > DateTimeOffset.UtcNow.ToUnixTimeSeconds() Then
                         Dim dt_PortalMain As DataTable = New PortalUserBLL().GetPortalSettings(Request("HoCode"))
                         If Not IsNothing(dt_PortalMain) AndAlso dt_PortalMain.Rows.Count > 0 Then
                             Session("HoCode") = Request("HoCode")
@@ -56,9 +57,12 @@ Partial Class IP_PrintDisbill
                 Dim genFun As New GenFunction
                 genFun.CheckSession()
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            ' The sign-in redirect ends the response; this is no failure.
         Catch ex As Exception
             Dim genFun As New GenFunction
             genFun.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " + ex.Message + " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            Response.Write("Printing the bill failed")
         End Try
 
     End Sub

@@ -4,10 +4,11 @@ Imports System.Security.Cryptography
 
 Public Class PortalAndSessionTests
 
-    ' The portal's Session value: the hex HMAC-SHA256 of slno and IpNo under the page's key.
-    Private Shared Function PortalQuery(ByVal strBill As String, ByVal strHoCode As String) As String
-        Dim bytHash As Byte() = New HMACSHA256(Text.Encoding.UTF8.GetBytes("YOUR_HMAC_KEY")).ComputeHash(Text.Encoding.UTF8.GetBytes(strBill & strBill))
-        Return "API=Y&HoCode=" & strHoCode & "&slno=" & strBill & "&IpNo=" & strBill & "&mode=S&Session=" &
+    ' The portal's Session value: the hex HMAC-SHA256 of slno|IpNo|HoCode|Expiry under the page's key.
+    Private Shared Function PortalQuery(ByVal strBill As String, ByVal strHoCode As String, Optional ByVal intValidSeconds As Integer = 300) As String
+        Dim strExpiry As String = (DateTimeOffset.UtcNow.ToUnixTimeSeconds() + intValidSeconds).ToString()
+        Dim bytHash As Byte() = New HMACSHA256(Text.Encoding.UTF8.GetBytes("YOUR_HMAC_KEY")).ComputeHash(Text.Encoding.UTF8.GetBytes(strBill & "|" & strBill & "|" & strHoCode & "|" & strExpiry))
+        Return "API=Y&HoCode=" & strHoCode & "&slno=" & strBill & "&IpNo=" & strBill & "&Expiry=" & strExpiry & "&mode=S&Session=" &
             String.Concat(bytHash.Select(Function(bytValue) bytValue.ToString("x2")))
     End Function
 
@@ -29,6 +30,9 @@ Public Class PortalAndSessionTests
         Assert.StartsWith("Authentication failed", strBody)
         Assert.DoesNotContain("%PDF", strBody)
         Assert.Contains("PrintDisbillAPI: Authentication failed. Invalid Session", LogSince(lngLog))
+        ' A session signed for one hospital does not sign in at another, nor once it has expired.
+        Assert.StartsWith("Authentication failed", Text.Encoding.UTF8.GetString(Body(Fetch(NewClient(), PortalQuery(strBill, "H1").Replace("HoCode=H1", "HoCode=H9")))))
+        Assert.StartsWith("Authentication failed", Text.Encoding.UTF8.GetString(Body(Fetch(NewClient(), PortalQuery(strBill, "H1", -60)))))
     End Sub
 
     <Fact>
