@@ -42,11 +42,11 @@ Partial Class IP_PrintDisbill
                 Response.ContentType = "application/excel"
                 PrintAreaDiv.RenderControl(htmlWriter)
                 Response.Write(stringWriter.ToString())
-                ' Under Mono the abort of Response.End does not always stop the page, whose markup
-                ' would then follow the file, so the rest of the response is suppressed first.
+                ' The page's own markup would follow the file, so the rest of the response is
+                ' suppressed; the request then completes without Response.End's abort.
                 Response.Flush()
                 Response.SuppressContent = True
-                Response.End()
+                Context.ApplicationInstance.CompleteRequest()
             End If
 
         Catch ex As Exception

@@ -123,10 +123,11 @@ Partial Public Class IP_PrintDisbill
             If PdfGenObj.ErrorString <> "" Then
                 _genFun.AddToLogFile("PrintDetailedDisbill ; Exception Name: " & PdfGenObj.ErrorString & ", Html Content: " & htmlContent, Nothing, "", "")
             End If
-            IpDischargeBillBLLObj.UpdateBillForPrint(slno, "D")
+            If PdfGenObj.ErrorString = "" Then IpDischargeBillBLLObj.UpdateBillForPrint(slno, "D")
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message &
                                  " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            Response.Write("Printing the bill failed")
         End Try
     End Sub
 

@@ -95,9 +95,8 @@ Partial Public Class IP_PrintDisbill
             IpDischargeBillBLLObj = New IpDischargeBillBLL
             strBillType = "N"
 
-            ' The marker must be found past position 0 to switch the bill type sent to
-            ' SearchResult to "Y".
-            If htmlContent.IndexOf("<!--[HideDisbillHead=Y]-->") > 0 Then
+            ' The marker switches the bill type sent to SearchResult to "Y".
+            If htmlContent.IndexOf("<!--[HideDisbillHead=Y]-->") >= 0 Then
                 strBillType = "Y"
 
             End If
@@ -114,7 +113,7 @@ Partial Public Class IP_PrintDisbill
             End If
 
             blnByStander = False
-            If htmlContent.IndexOf("<!--[ShowBystanderRent=Y]-->") > 0 Then
+            If htmlContent.IndexOf("<!--[ShowBystanderRent=Y]-->") >= 0 Then
                 blnByStander = True
             End If
             ' Rows(0) of this result supplies every header field. An empty result throws at the
@@ -981,19 +980,19 @@ Partial Public Class IP_PrintDisbill
             PdfGenObj.DebugMode = False
 
 
-            ' This runs last and only when nothing above threw. It also runs after a PDF error
-            ' that was only logged.
-            IpDischargeBillBLLObj.UpdateBillForPrint(slno, "S")
+            ' This runs last, only when nothing above threw and the PDF was made.
+            If strErrorString = "" Then IpDischargeBillBLLObj.UpdateBillForPrint(slno, "S")
 
 
         Catch ex As Exception
 
 
             ' Every failure ends here. Examples are a missing template, an empty bill result or a
-            ' failed PDF step. The error is logged and not rethrown, so the response gets no PDF
-            ' and the bill is not updated.
+            ' failed PDF step. The error is logged and not rethrown, the response says the bill
+            ' failed and the bill is not updated.
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & _
                                         " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
+            Response.Write("Printing the bill failed")
         End Try
 
     End Sub

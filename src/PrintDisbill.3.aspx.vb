@@ -63,8 +63,8 @@ Partial Class IP_PrintDisbill
 
         Position = 0
 
-        ' A zero integer part returns "Zero" even when paise exist, e.g. 0.50.
-        If NewNumInt = 0 Then
+        ' Only a zero amount returns "Zero"; 0.50 goes on to its paise.
+        If NewNumInt = 0 AndAlso NewNumDec = 0 Then
             Return "Zero"
         End If
 
@@ -108,9 +108,9 @@ Partial Class IP_PrintDisbill
                     ' Tys starts at Twenty, hence the offset of 2.
                     strResult.Append(Tys(TensDigit - 2) + TwoNos(NumofThree))
                 End If
-                If j <> 0 Then
-                    strResult.Append(Higher(j - 1))
-                End If
+            End If
+            If j <> 0 Then
+                strResult.Append(Higher(j - 1))
             End If
         Next
         strFirst = ""
