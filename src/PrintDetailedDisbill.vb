@@ -122,8 +122,9 @@ Partial Public Class IP_PrintDisbill
             Response.Write(PdfGenObj.GeneratePdfDocument(True))
             If PdfGenObj.ErrorString <> "" Then
                 _genFun.AddToLogFile("PrintDetailedDisbill ; Exception Name: " & PdfGenObj.ErrorString & ", Html Content: " & htmlContent, Nothing, "", "")
+            Else
+                IpDischargeBillBLLObj.UpdateBillForPrint(slno, "D")
             End If
-            If PdfGenObj.ErrorString = "" Then IpDischargeBillBLLObj.UpdateBillForPrint(slno, "D")
         Catch ex As Exception
             _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message &
                                  " Exception Path : " & Web.HttpContext.Current.Request.RawUrl, ex, "", "")
