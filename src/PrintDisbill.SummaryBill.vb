@@ -17,7 +17,7 @@ Partial Public Class IP_PrintDisbill
         Dim htmlContent As String = ""
         Dim objHOSITALBLL As HospitalBLL
 
-        Dim objHospital As New HospitalDto
+        Dim objHospital As HospitalDto
 
         objHOSITALBLL = New HospitalBLL
         objCriteria = New Criteria
@@ -25,14 +25,11 @@ Partial Public Class IP_PrintDisbill
         Dim stritemlist As New System.Text.StringBuilder
         Dim stritemtaxlist As New System.Text.StringBuilder
         Dim intSubindex As Integer = 0
-        Dim objroomBll As RoomAllotmentBLL = New RoomAllotmentBLL()
         Dim TitleMark As String = "", str_PAN As String = ""
         billobj = New RegistrationBLL
-        stritemlist.Append("")
         Dim sr As StreamReader
         Dim rw As PrintTable
         Dim rsk As PrintTableList = New PrintTableList()
-        rw = New PrintTable()
         Dim dblnettamt As Double = 0, dblLabDiscount As Double = 0, dblprvnettamt As Double = 0
         Dim strGroupByRegion As String = "N"
         Dim strCurrancy As String = "", strCoinnotation As String = ""
@@ -47,7 +44,6 @@ Partial Public Class IP_PrintDisbill
         Dim strCurFileName As String
         Dim blnFlagNonmember As Boolean
         Dim IpDischargeBillBLLObj As IpDischargeBillBLL
-        Dim amount As Double
         Dim TaxAmot As Double
         Dim Dt_Menu As DataTable
         Dim blnOriginal As Boolean
@@ -120,14 +116,10 @@ Partial Public Class IP_PrintDisbill
             ' first Rows(0) access and ends in the Catch.
             dtBilltype = IpDischargeBillBLLObj.SearchResult(slno, "", "S", strBillType, blnByStander)
             Dim strAllocateTax As String = ""
-            Dim dtInvoiceData As New Data.DataTable
-            Dim dtOPDmapped As New Data.DataTable
             Dim dtInvItemData As New Data.DataTable
             Dim dtLabData As New DataTable
-            Dim objHospital1 As HospitalDto
-            objHospital1 = New HospitalDto
             objHospital = objHOSITALBLL.Retrieve(objCriteria)(0)
-            decimalcount = Convert.ToInt32(Convert.ToDecimal(objHospital.HospitalDecimal))
+            decimalcount = objHospital.HospitalDecimal
             Dim dtHospGstSettings As New Data.DataTable
 
             dtHospGstSettings = objHOSITALBLL.GetTaxSettings(Session("HoCode"))
@@ -390,7 +382,6 @@ Partial Public Class IP_PrintDisbill
                 End If
 
             End If
-            Dt_Menu = New DataTable
             objMenuBLL = New MenuBLL
             blnOriginal = False
             Dt_Menu = objMenuBLL.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "IP", "S", "")
@@ -680,7 +671,6 @@ Partial Public Class IP_PrintDisbill
             ' template under the keys "[Item List]" and "[Item Tax]".
             rsk = _genFun.GetPrintTable(htmlContent)
             rw = rsk.GetPrintTable("[Item List]")
-            PRntTable = New PrintTable()
             PRntTable = rsk.GetPrintTable("[Item Tax]")
 
 
@@ -720,10 +710,8 @@ Partial Public Class IP_PrintDisbill
             ' collapse into one line per charge head.
             For Each rows As DataRow In dtBilltype.Select()
 
-                Dim dblRowNetAmt, totChgCalc As Double
+                Dim dblRowNetAmt As Double
                 dblRowNetAmt = 0
-                totChgCalc = 0
-                amount = 0
                 strItemCode = rows("Pc_Code") & ""
 
                 If strItemCode = phcode Then
@@ -791,8 +779,6 @@ Partial Public Class IP_PrintDisbill
 
                 Else
 
-
-                    Dim billrefund As New DataTable
 
                     Dim multi As Double = Val(rows("GROSS") & "")
                     If Not IsDBNull(rows("hd_CODE")) Then

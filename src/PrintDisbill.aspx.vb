@@ -22,11 +22,11 @@ Partial Class IP_PrintDisbill
 
         Try
             decimalcount = 3
-            Dim Hospital As HospitalDto = New HospitalDto
+            Dim Hospital As HospitalDto
             Dim hos As HospitalBLL = New HospitalBLL
             Dim crtg As Criteria = New Criteria
             Hospital = hos.Retrieve(crtg)(0)
-            decimalcount = Convert.ToDecimal(Hospital.HospitalDecimal)
+            decimalcount = Hospital.HospitalDecimal
             If Not IsPostBack Then
                 If Request("API") = "Y" Then
                     ' The portal signs the bill, the hospital and the Unix time (UTC) the link expires at, joined by "|".

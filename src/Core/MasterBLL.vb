@@ -49,9 +49,6 @@ Namespace Cylaza.Mediware.CAS.Core
 
     End Class
 
-    Public Class RoomAllotmentBLL
-    End Class
-
     Public Class MenuBLL
 
         ''' <summary>The menu rights (CMENU_UNIQUEID) a user holds in a module of a hospital.</summary>
