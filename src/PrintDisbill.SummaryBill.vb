@@ -15,21 +15,21 @@ Partial Public Class IP_PrintDisbill
         Dim objCriteria As Criteria
 
         Dim htmlContent As String = ""
-        Dim objHOSITALBLL As HospitalBLL
+        Dim objHospitalBLL As HospitalBLL
 
         Dim objHospital As HospitalDto
 
-        objHOSITALBLL = New HospitalBLL
+        objHospitalBLL = New HospitalBLL
         objCriteria = New Criteria
         Dim billobj As RegistrationBLL
         Dim stritemlist As New System.Text.StringBuilder
         Dim stritemtaxlist As New System.Text.StringBuilder
         Dim intSubindex As Integer = 0
-        Dim TitleMark As String = "", str_PAN As String = ""
+        Dim strAgeGender As String = "", str_PAN As String = ""
         billobj = New RegistrationBLL
         Dim sr As StreamReader
         Dim rw As PrintTable
-        Dim rsk As PrintTableList = New PrintTableList()
+        Dim objPrintTables As PrintTableList
         Dim dblnettamt As Double = 0, dblLabDiscount As Double = 0, dblprvnettamt As Double = 0
         Dim strGroupByRegion As String = "N"
         Dim strCurrancy As String = "", strCoinnotation As String = ""
@@ -37,7 +37,7 @@ Partial Public Class IP_PrintDisbill
         Dim objMenuBLL As MenuBLL
         Dim PdfGenObj As PDFGenerator
         Dim IpAdmin As DateTime
-        Dim blnFlagBedcharges As Boolean
+        Dim blnUpperCase As Boolean
         Dim IpDischargeDate As DateTime
         Dim IpDischargereportdate As DateTime
         Dim filInfo As FileInfo
@@ -80,8 +80,8 @@ Partial Public Class IP_PrintDisbill
             spTitle.InnerText = ""
             ' The template is read from Html\PrintDisbillhtml.htm under the site root; if it is
             ' missing, OpenText throws into the Catch.
-            Dim li As String = Server.MapPath("~") & "\Html\"
-            filInfo = New FileInfo(li & "PrintDisbillhtml.htm")
+            Dim strTemplateFolder As String = Server.MapPath("~") & "\Html\"
+            filInfo = New FileInfo(strTemplateFolder & "PrintDisbillhtml.htm")
             sr = filInfo.OpenText()
             ' The whole template is HTML-decoded before any marker or placeholder is searched for,
             ' so encoded markers in the file still match.
@@ -118,11 +118,11 @@ Partial Public Class IP_PrintDisbill
             Dim strAllocateTax As String = ""
             Dim dtInvItemData As New Data.DataTable
             Dim dtLabData As New DataTable
-            objHospital = objHOSITALBLL.Retrieve(objCriteria)(0)
+            objHospital = objHospitalBLL.Retrieve(objCriteria)(0)
             decimalcount = objHospital.HospitalDecimal
             Dim dtHospGstSettings As New Data.DataTable
 
-            dtHospGstSettings = objHOSITALBLL.GetTaxSettings(Session("HoCode"))
+            dtHospGstSettings = objHospitalBLL.GetTaxSettings(Session("HoCode"))
 
             ' The first marker found sets the grouping passed to the pharmacy summary; with none
             ' it stays "N".
@@ -156,9 +156,9 @@ Partial Public Class IP_PrintDisbill
             End If
 
 
-            blnFlagBedcharges = False
+            blnUpperCase = False
             If htmlContent.Contains("<!--[Uppercase=Y]-->") Then
-                blnFlagBedcharges = True
+                blnUpperCase = True
 
             End If
 
@@ -195,7 +195,7 @@ Partial Public Class IP_PrintDisbill
                 strAdd = strAdd + dtBilltype.Rows(0)("PTC_LOADD4").ToString()
 
             End If
-            If blnFlagBedcharges Then
+            If blnUpperCase Then
                 strAdd = StrConv(strAdd, VbStrConv.Uppercase)
 
             End If
@@ -206,15 +206,15 @@ Partial Public Class IP_PrintDisbill
             If Not IsDBNull(dtBilltype.Rows(0)("DMD_DATE")) Then
                 IpDischargereportdate = dtBilltype.Rows(0)("DMD_DATE")
             End If
-            If blnFlagBedcharges Then
+            If blnUpperCase Then
                 If htmlContent.IndexOf("[AgeGender]") <> -1 Then
                     ' All dots are removed from SAC_DESC and one dot is added before the name:
                     ' "Mr." and "John" give "MR.JOHN". Age and sex go to "[AgeGender]" when the
                     ' template has it; otherwise they are appended to the name, as in
                     ' "MR.JOHN/45/M".
                     htmlContent = htmlContent.Replace("[PatientName]", StrConv(dtBilltype.Rows(0)("SAC_DESC").ToString().Replace(".", "") + "." + dtBilltype.Rows(0)("PTC_PTNAME").ToString(), VbStrConv.Uppercase))
-                    TitleMark = dtBilltype.Rows(0)("AGE").ToString() + "/" + dtBilltype.Rows(0)("PTC_SEX").ToString()
-                    htmlContent = htmlContent.Replace("[AgeGender]", TitleMark)
+                    strAgeGender = dtBilltype.Rows(0)("AGE").ToString() + "/" + dtBilltype.Rows(0)("PTC_SEX").ToString()
+                    htmlContent = htmlContent.Replace("[AgeGender]", strAgeGender)
                 Else
                     htmlContent = htmlContent.Replace("[PatientName]", StrConv(dtBilltype.Rows(0)("SAC_DESC").ToString().Replace(".", "") + "." + dtBilltype.Rows(0)("PTC_PTNAME").ToString(), VbStrConv.Uppercase) + "/" + dtBilltype.Rows(0)("AGE").ToString() + "/" + dtBilltype.Rows(0)("PTC_SEX").ToString)
 
@@ -222,8 +222,8 @@ Partial Public Class IP_PrintDisbill
             Else
                 If htmlContent.IndexOf("[AgeGender]") <> -1 Then
                     htmlContent = htmlContent.Replace("[PatientName]", dtBilltype.Rows(0)("SAC_DESC").ToString().Replace(".", "") + "." + StrConv(dtBilltype.Rows(0)("PTC_PTNAME").ToString(), VbStrConv.ProperCase))
-                    TitleMark = dtBilltype.Rows(0)("AGE").ToString() + "/" + dtBilltype.Rows(0)("PTC_SEX").ToString()
-                    htmlContent = htmlContent.Replace("[AgeGender]", TitleMark)
+                    strAgeGender = dtBilltype.Rows(0)("AGE").ToString() + "/" + dtBilltype.Rows(0)("PTC_SEX").ToString()
+                    htmlContent = htmlContent.Replace("[AgeGender]", strAgeGender)
 
                 Else
                     htmlContent = htmlContent.Replace("[PatientName]", dtBilltype.Rows(0)("SAC_DESC").ToString().Replace(".", "") + "." + StrConv(dtBilltype.Rows(0)("PTC_PTNAME").ToString(), VbStrConv.ProperCase) + "/" + dtBilltype.Rows(0)("AGE").ToString() + "/" + dtBilltype.Rows(0)("PTC_SEX").ToString)
@@ -245,7 +245,7 @@ Partial Public Class IP_PrintDisbill
             htmlContent = htmlContent.Replace("[Dischargeno]", dtBilltype.Rows(0)("DM_NO").ToString)
             htmlContent = htmlContent.Replace("[ipno]", dtBilltype.Rows(0)("IP_NO").ToString())
 
-            If blnFlagBedcharges Then
+            If blnUpperCase Then
                 htmlContent = htmlContent.Replace("[ptype]", StrConv(dtBilltype.Rows(0)("PTDESC").ToString, VbStrConv.Uppercase))
                 htmlContent = htmlContent.Replace("[dep]", StrConv(dtBilltype.Rows(0)("DEP").ToString, VbStrConv.Uppercase))
                 htmlContent = htmlContent.Replace("[doctor]", StrConv("Dr." + dtBilltype.Rows(0)("DONAME").ToString, VbStrConv.Uppercase))
@@ -255,7 +255,7 @@ Partial Public Class IP_PrintDisbill
                 htmlContent = htmlContent.Replace("[doctor]", "Dr." + StrConv(dtBilltype.Rows(0)("DONAME").ToString, VbStrConv.ProperCase))
             End If
             htmlContent = htmlContent.Replace("[bdno]", dtBilltype.Rows(0)("BDNO").ToString())
-            If blnFlagBedcharges Then
+            If blnUpperCase Then
                 htmlContent = htmlContent.Replace("[BillType]", StrConv(dtBilltype.Rows(0)("DMC_CACR").ToString, VbStrConv.Uppercase))
             Else
                 htmlContent = htmlContent.Replace("[BillType]", dtBilltype.Rows(0)("DMC_CACR").ToString)
@@ -265,14 +265,14 @@ Partial Public Class IP_PrintDisbill
             ' The customer name is appended to the payment type only for Credit bills where tax
             ' allocation is not "N".
             If dtBilltype.Rows(0)("DMC_CACR").ToString = "Credit" And strAllocateTax <> "N" Then
-                If blnFlagBedcharges Then
+                If blnUpperCase Then
                     htmlContent = htmlContent.Replace("[Paymenttype]", StrConv(dtBilltype.Rows(0)("DMC_CACR").ToString + "-" + dtBilltype.Rows(0)("Cuc_name").ToString(), VbStrConv.Uppercase))
                 Else
                     htmlContent = htmlContent.Replace("[Paymenttype]", dtBilltype.Rows(0)("DMC_CACR").ToString + "-" + dtBilltype.Rows(0)("Cuc_name").ToString())
                 End If
 
             Else
-                If blnFlagBedcharges Then
+                If blnUpperCase Then
                     htmlContent = htmlContent.Replace("[Paymenttype]", StrConv(dtBilltype.Rows(0)("DMC_CACR").ToString, VbStrConv.Uppercase))
                 Else
                     htmlContent = htmlContent.Replace("[Paymenttype]", dtBilltype.Rows(0)("DMC_CACR").ToString)
@@ -304,7 +304,7 @@ Partial Public Class IP_PrintDisbill
                         End If
                         strPtCustomerAdd = strPtCustomerAdd + dtalo.Rows(0)("CUC_ADD2").ToString
                     End If
-                    If blnFlagBedcharges Then
+                    If blnUpperCase Then
                         htmlContent = htmlContent.Replace("[Customer]", StrConv(dtalo.Rows(0)("CUC_NAME").ToString, VbStrConv.Uppercase))
                         htmlContent = htmlContent.Replace("[CustomerAddr]", StrConv(strPtCustomerAdd, VbStrConv.Uppercase))
                     Else
@@ -337,7 +337,7 @@ Partial Public Class IP_PrintDisbill
                         End If
                         strPtCustomerAdd = strPtCustomerAdd + dtBilltype.Rows(0)("CUC_ADD2").ToString
                     End If
-                    If blnFlagBedcharges Then
+                    If blnUpperCase Then
                         htmlContent = htmlContent.Replace("[Customer]", StrConv(dtBilltype.Rows(0)("CUC_NAME").ToString, VbStrConv.Uppercase))
                         htmlContent = htmlContent.Replace("[CustomerAddr]", StrConv(strPtCustomerAdd, VbStrConv.Uppercase))
                     Else
@@ -363,7 +363,7 @@ Partial Public Class IP_PrintDisbill
                 htmlContent = htmlContent.Replace("[Scheme]", "0")
             Else
 
-                If blnFlagBedcharges Then
+                If blnUpperCase Then
                     htmlContent = htmlContent.Replace("[Scheme]", StrConv(dtBilltype.Rows(0)("scc_desc").ToString(), VbStrConv.Uppercase))
                 Else
                     htmlContent = htmlContent.Replace("[Scheme]", StrConv(dtBilltype.Rows(0)("scc_desc").ToString(), VbStrConv.ProperCase))
@@ -426,7 +426,7 @@ Partial Public Class IP_PrintDisbill
 
             If dtInsurance.Rows.Count > 0 Then
                 blnFlagNonmember = True
-                If blnFlagBedcharges Then
+                If blnUpperCase Then
                     htmlContent = htmlContent.Replace("[insurance]", IIf(IsDBNull(dtInsurance.Rows(0)("inc_desc")), "", StrConv(dtInsurance.Rows(0)("inc_desc").ToString(), VbStrConv.Uppercase)))
                     htmlContent = htmlContent.Replace("[PolicyName]", IIf(IsDBNull(dtInsurance.Rows(0)("POC_NAME")), "", StrConv(dtInsurance.Rows(0)("POC_NAME").ToString(), VbStrConv.Uppercase)))
                     htmlContent = htmlContent.Replace("[TPAName]", IIf(IsDBNull(dtInsurance.Rows(0)("TPA_NAME")), "", StrConv(dtInsurance.Rows(0)("TPA_NAME").ToString(), VbStrConv.Uppercase)))
@@ -472,7 +472,7 @@ Partial Public Class IP_PrintDisbill
 
             Dim PtpayCashRow As Double
             Dim strItemCode As String
-            Dim ptpaycalc_pack As Double
+            Dim dblAdvanceSettled As Double
             Dim TotalBilAmtRow As Double
 
             strItemCode = ""
@@ -535,13 +535,13 @@ Partial Public Class IP_PrintDisbill
                 ' Otherwise it is the full advance. The outcome of the last row wins.
                 If dtBilltype.Rows(0)("dmc_cacr").ToString = "Credit" And dtBilltype.Rows(0)("DMC_MULTICREDITDISBILL").ToString = "A" And dtBilltype.Rows(0)("DMC_SENDFORAPPROVAL").ToString = "N" And PtPayableAdv > 0 Then
                     If PtPayableRow < 0 Then
-                        ptpaycalc_pack = PtPayableAdv + PtPayableRow
+                        dblAdvanceSettled = PtPayableAdv + PtPayableRow
                     Else
-                        ptpaycalc_pack = AdvanceRowTotal
+                        dblAdvanceSettled = AdvanceRowTotal
                     End If
                 Else
                     ' FormatNumber returns a string; here it converts back to the Double 0.
-                    ptpaycalc_pack = FormatNumber(0, decimalcount)
+                    dblAdvanceSettled = FormatNumber(0, decimalcount)
                 End If
             Next Fqs
             htmlContent = htmlContent.Replace("[grosstot]", FormatNumber(ptpayableRowTotalOrg, decimalcount))
@@ -578,7 +578,7 @@ Partial Public Class IP_PrintDisbill
             PtpayCashRow = Math.Round(PtpayCashRow, defNetDecpoints, MidpointRounding.ToEven)
 
             htmlContent = htmlContent.Replace("[advance]", FormatNumber(AdvanceRowTotal, decimalcount))
-            htmlContent = htmlContent.Replace("[advancesettled]", FormatNumber(ptpaycalc_pack, decimalcount))
+            htmlContent = htmlContent.Replace("[advancesettled]", FormatNumber(dblAdvanceSettled, decimalcount))
             ' "[ptpay]" is always unsigned and the caption below gives the direction. "[ptpayorg]"
             ' keeps the sign.
             htmlContent = htmlContent.Replace("[ptpay]", FormatNumber(Math.Abs(PtPayableRow), decimalcount))
@@ -627,7 +627,7 @@ Partial Public Class IP_PrintDisbill
                             disctable = "<table style='width:100%;' class='clsdisccatTable'>"
                             For Each row As DataRow In dtdisccat.Rows
                                 disctable += "<tr>"
-                                If blnFlagBedcharges Then
+                                If blnUpperCase Then
                                     disctable = disctable + "<td>" + row("dcc_desc").ToString() + "</td>"
                                 Else
                                     disctable = disctable + "<td>" + StrConv(row("dcc_desc").ToString(), VbStrConv.ProperCase) + "</td>"
@@ -669,33 +669,33 @@ Partial Public Class IP_PrintDisbill
 
             ' The item and tax table layouts (styles, fields, visibility) are read from the filled
             ' template under the keys "[Item List]" and "[Item Tax]".
-            rsk = _genFun.GetPrintTable(htmlContent)
-            rw = rsk.GetPrintTable("[Item List]")
-            PRntTable = rsk.GetPrintTable("[Item Tax]")
+            objPrintTables = _genFun.GetPrintTable(htmlContent)
+            rw = objPrintTables.GetPrintTable("[Item List]")
+            PRntTable = objPrintTables.GetPrintTable("[Item Tax]")
 
 
             stritemlist.AppendLine("<table id='tblproList'  cellspacing='0' cellpadding='1' style='" & rw.TableStyle & "'>")
             stritemlist.AppendLine("<thead>")
             stritemlist.AppendLine("      <tr style='" & rw.HeaderRowStyle & "' >")
-            For Each rows As PrintField In rw.Fields
-                If rows.Visible Then
+            For Each objField As PrintField In rw.Fields
+                If objField.Visible Then
 
-                    strDisPlayColu = rows.Id
+                    strDisPlayColu = objField.Id
                     Select Case strDisPlayColu
                         ' Tax columns appear in the header only when strAllocateTax is "Y". The
                         ' cell code uses the same test, so headers and cells stay aligned.
                         Case "Tax Amount"
                             If strAllocateTax = "Y" Then
-                                stritemlist.AppendLine("        <th style='" & rows.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                stritemlist.AppendLine("        <th style='" & objField.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                             End If
                         Case "Net Amount With Tax"
 
                             If strAllocateTax = "Y" Then
-                                stritemlist.AppendLine("        <th style='" & rows.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                stritemlist.AppendLine("        <th style='" & objField.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                             End If
 
                         Case Else
-                            stritemlist.AppendLine("        <th style='" & rows.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                            stritemlist.AppendLine("        <th style='" & objField.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
 
                     End Select
                 End If
@@ -780,13 +780,13 @@ Partial Public Class IP_PrintDisbill
                 Else
 
 
-                    Dim multi As Double = Val(rows("GROSS") & "")
+                    Dim dblHeadGross As Double = Val(rows("GROSS") & "")
                     If Not IsDBNull(rows("hd_CODE")) Then
                         ' "Gross Amount" shows the GROSS sum over every bill row with this
                         ' hd_CODE, found with DataTable.Compute. Without a head, it is the row's
                         ' own GROSS. For example, two rows of one head with GROSS 1500 and 2500
                         ' show 4000 on the one printed line.
-                        multi = Val(dtBilltype.Compute("sum(GROSS)", "hd_CODE='" & rows("hd_CODE") & "'") & "")
+                        dblHeadGross = Val(dtBilltype.Compute("sum(GROSS)", "hd_CODE='" & rows("hd_CODE") & "'") & "")
                     End If
 
                     ' A head line is written only when hd_CODE differs from the last head written,
@@ -820,7 +820,7 @@ Partial Public Class IP_PrintDisbill
                                         ' A digit count of -1 is TriState.UseDefault, so these
                                         ' cells take their decimal places from the server's
                                         ' regional settings, not from decimalcount.
-                                        stritemlist.AppendLine("<td style='" & rk.ItemStyle & rw.ItemDefaultCellStyle & "'>" & FormatNumber(multi, -1) & "</td>")
+                                        stritemlist.AppendLine("<td style='" & rk.ItemStyle & rw.ItemDefaultCellStyle & "'>" & FormatNumber(dblHeadGross, -1) & "</td>")
 
                                     Case "Gross Normal"
                                         ' "Gross Normal", "Discount", "Net Amount" and "Tax
@@ -869,32 +869,32 @@ Partial Public Class IP_PrintDisbill
                     stritemtaxlist.AppendLine("<table id='tblTaxList'  cellspacing='0' cellpadding='0' style='" & PRntTable.TableStyle & "'>")
                     stritemtaxlist.AppendLine("<thead>")
                     stritemtaxlist.AppendLine("      <tr style='" & PRntTable.HeaderRowStyle & "' >")
-                    For Each rows As PrintField In PRntTable.Fields
-                        If rows.Visible Then
-                            strDisPlayColu = rows.Id
+                    For Each objField As PrintField In PRntTable.Fields
+                        If objField.Visible Then
+                            strDisPlayColu = objField.Id
                             Select Case strDisPlayColu
                                 Case "Tax%"
-                                    stritemtaxlist.AppendLine("<th style='" & rows.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                    stritemtaxlist.AppendLine("<th style='" & objField.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                                 Case "Taxamount"
-                                    stritemtaxlist.AppendLine("<th style='" & rows.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                    stritemtaxlist.AppendLine("<th style='" & objField.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                                 Case "Cgst"
-                                    stritemtaxlist.AppendLine("<th style='" & rows.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                    stritemtaxlist.AppendLine("<th style='" & objField.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                                 Case "Sgst"
-                                    stritemtaxlist.AppendLine("<th style='" & rows.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                    stritemtaxlist.AppendLine("<th style='" & objField.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                                 Case "Total"
-                                    stritemtaxlist.AppendLine("<th style='" & rows.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & rows.Title & "</th>")
+                                    stritemtaxlist.AppendLine("<th style='" & objField.HeaderStyle & PRntTable.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
                             End Select
                         End If
                     Next
                     stritemtaxlist.AppendLine("      </tr>")
                     stritemtaxlist.AppendLine("     </thead>")
                     stritemtaxlist.AppendLine("     <tbody>")
-                    Dim dtchangestype As New Data.DataTable
+                    Dim dtTaxTypes As New Data.DataTable
                     Dim objPhrBll As PharmacyStoreBLL
                     objPhrBll = New PharmacyStoreBLL
-                    dtchangestype = objPhrBll.GetTax("")
-                    For Intabi As Integer = 0 To dtchangestype.Rows.Count() - 1
-                        Dim strtxcode As String = dtchangestype.Rows(Intabi)("Tx_Code")
+                    dtTaxTypes = objPhrBll.GetTax("")
+                    For intTax As Integer = 0 To dtTaxTypes.Rows.Count() - 1
+                        Dim strtxcode As String = dtTaxTypes.Rows(intTax)("Tx_Code")
                         ' Each tax code from GetTax adds one row to the GST table. Its cells are
                         ' sums over the split-detail rows with that Tx_Code. A code with no detail
                         ' rows still writes an empty <tr></tr>.
