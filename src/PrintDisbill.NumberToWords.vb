@@ -5,7 +5,7 @@ Partial Class IP_PrintDisbill
     Inherits System.Web.UI.Page
 
     Public Shared Function NumberToWords(ByVal Num As Decimal) As String
-        Dim i, j, Position, NumofThree As Integer
+        Dim i, j, Position, UnitsDigit As Integer
         Dim TensDigit, HundredsDigit As Integer
         Dim NewNumInt As Integer
         Dim NewNumDec As Decimal
@@ -89,24 +89,24 @@ Partial Class IP_PrintDisbill
             If ThreeDigits(j) = 0 Then
                 Continue For
             End If
-            NumofThree = CInt(Math.Floor(ThreeDigits(j) Mod 10))
+            UnitsDigit = CInt(Math.Floor(ThreeDigits(j) Mod 10))
             TensDigit = CInt(Math.Floor(ThreeDigits(j) / 10))
             HundredsDigit = CInt(Math.Floor(ThreeDigits(j) / 100))
             TensDigit = TensDigit - (10 * HundredsDigit)
             If HundredsDigit > 0 Then
                 strResult.Append(TwoNos(HundredsDigit) + "Hundred ")
             End If
-            If NumofThree > 0 Or TensDigit > 0 Then
+            If UnitsDigit > 0 Or TensDigit > 0 Then
                 If HundredsDigit > 0 Then
                     strResult.Append(" and ")
                 End If
                 If TensDigit = 0 Then
-                    strResult.Append(TwoNos(NumofThree))
+                    strResult.Append(TwoNos(UnitsDigit))
                 ElseIf TensDigit = 1 Then
-                    strResult.Append(AboveTen(NumofThree))
+                    strResult.Append(AboveTen(UnitsDigit))
                 Else
                     ' Tys starts at Twenty, hence the offset of 2.
-                    strResult.Append(Tys(TensDigit - 2) + TwoNos(NumofThree))
+                    strResult.Append(Tys(TensDigit - 2) + TwoNos(UnitsDigit))
                 End If
             End If
             If j <> 0 Then
