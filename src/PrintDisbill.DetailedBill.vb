@@ -47,40 +47,40 @@ Partial Public Class IP_PrintDisbill
             End If
 
             ' Tax columns are printed only when the hospital allocates tax, as in the summary.
-            Dim rw As PrintTable = _genFun.GetPrintTable(htmlContent).GetPrintTable("[Item List]")
-            Dim lstFields As List(Of PrintField) = rw.Fields.Where(Function(rk) rk.Visible AndAlso (blnTax OrElse (rk.Id <> "Tax Amount" AndAlso rk.Id <> "Net Amount With Tax"))).ToList()
-            stritemlist.AppendLine("<table id='tblproList' cellspacing='0' cellpadding='1' style='" & rw.TableStyle & "'>")
-            stritemlist.AppendLine("<thead><tr style='" & rw.HeaderRowStyle & "'>")
-            For Each rk As PrintField In lstFields
-                stritemlist.AppendLine("<th style='" & rk.HeaderStyle & rw.HeaderDefaultCellStyle & "'>" & rk.Title & "</th>")
+            Dim objItemTable As PrintTable = _genFun.GetPrintTable(htmlContent).GetPrintTable("[Item List]")
+            Dim lstFields As List(Of PrintField) = objItemTable.Fields.Where(Function(objField) objField.Visible AndAlso (blnTax OrElse (objField.Id <> "Tax Amount" AndAlso objField.Id <> "Net Amount With Tax"))).ToList()
+            stritemlist.AppendLine("<table id='tblproList' cellspacing='0' cellpadding='1' style='" & objItemTable.TableStyle & "'>")
+            stritemlist.AppendLine("<thead><tr style='" & objItemTable.HeaderRowStyle & "'>")
+            For Each objField As PrintField In lstFields
+                stritemlist.AppendLine("<th style='" & objField.HeaderStyle & objItemTable.HeaderDefaultCellStyle & "'>" & objField.Title & "</th>")
             Next
             stritemlist.AppendLine("</tr></thead><tbody>")
 
             ' A head row opens each run of lines of one charge head.
             Dim prevHead As String = Nothing
-            For Each rows As DataRow In IpDischargeBillBLLObj.DischargeBillForDetailPrint(slno, ipno, "", "", False, False, False, "", "N", Topup, "", False, False).Rows
-                If prevHead Is Nothing OrElse prevHead <> rows("hd_code").ToString() Then
-                    stritemlist.AppendLine("<tr style='" & rw.ItemRowStyle & "'><td colspan='" & lstFields.Count & "' style='" & rw.ItemDefaultCellStyle & "'><b>" & Server.HtmlEncode(rows("hd_name").ToString()) & "</b></td></tr>")
-                    prevHead = rows("hd_code").ToString()
+            For Each rowLine As DataRow In IpDischargeBillBLLObj.DischargeBillForDetailPrint(slno, ipno, "", "", False, False, False, "", "N", Topup, "", False, False).Rows
+                If prevHead Is Nothing OrElse prevHead <> rowLine("hd_code").ToString() Then
+                    stritemlist.AppendLine("<tr style='" & objItemTable.ItemRowStyle & "'><td colspan='" & lstFields.Count & "' style='" & objItemTable.ItemDefaultCellStyle & "'><b>" & Server.HtmlEncode(rowLine("hd_name").ToString()) & "</b></td></tr>")
+                    prevHead = rowLine("hd_code").ToString()
                 End If
-                Dim dblRowGross As Double = Val(rows("GROSS") & ""), dblRowDiscount As Double = Val(rows("DSN_DISCOUNT") & "")
-                Dim dblRowNet As Double = Val(rows("NET") & ""), dblRowTax As Double = Val(rows("Tottax") & "")
+                Dim dblRowGross As Double = Val(rowLine("GROSS") & ""), dblRowDiscount As Double = Val(rowLine("DSN_DISCOUNT") & "")
+                Dim dblRowNet As Double = Val(rowLine("NET") & ""), dblRowTax As Double = Val(rowLine("Tottax") & "")
                 dblGross += dblRowGross
                 dblDiscount += dblRowDiscount
                 dblNet += dblRowNet
                 dblTax += dblRowTax
-                stritemlist.AppendLine("<tr style='" & rw.ItemRowStyle & "'>")
-                For Each rk As PrintField In lstFields
+                stritemlist.AppendLine("<tr style='" & objItemTable.ItemRowStyle & "'>")
+                For Each objField As PrintField In lstFields
                     Dim strCell As String = ""
-                    Select Case rk.Id
+                    Select Case objField.Id
                         Case "Date"
-                            strCell = If(IsDBNull(rows("DSD_DATE")), "", CDate(rows("DSD_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
+                            strCell = If(IsDBNull(rowLine("DSD_DATE")), "", CDate(rowLine("DSD_DATE")).ToString("dd/MM/yyyy", CultureInfo.InvariantCulture))
                         Case "Description"
-                            strCell = Server.HtmlEncode(rows("DSC_DESC").ToString())
+                            strCell = Server.HtmlEncode(rowLine("DSC_DESC").ToString())
                         Case "Qty"
-                            strCell = Val(rows("DSN_QTY") & "").ToString(CultureInfo.InvariantCulture)
+                            strCell = Val(rowLine("DSN_QTY") & "").ToString(CultureInfo.InvariantCulture)
                         Case "Rate"
-                            strCell = FormatNumber(Val(rows("DSN_RATE") & ""), decimalcount)
+                            strCell = FormatNumber(Val(rowLine("DSN_RATE") & ""), decimalcount)
                         Case "Gross Amount"
                             strCell = FormatNumber(dblRowGross, decimalcount)
                         Case "Discount"
@@ -92,7 +92,7 @@ Partial Public Class IP_PrintDisbill
                         Case "Net Amount With Tax"
                             strCell = FormatNumber(dblRowNet + dblRowTax, decimalcount)
                     End Select
-                    stritemlist.AppendLine("<td style='" & rk.ItemStyle & rw.ItemDefaultCellStyle & "'>" & strCell & "</td>")
+                    stritemlist.AppendLine("<td style='" & objField.ItemStyle & objItemTable.ItemDefaultCellStyle & "'>" & strCell & "</td>")
                 Next
                 stritemlist.AppendLine("</tr>")
             Next
